@@ -7,7 +7,7 @@ Module Program
         Dim roads = map.AddOverlay("Roads")
         roads.Attributes.Add("RoadId", "RoadId&")
         roads.Attributes.Add("Name", "Name$")
-        ' A road of two parts, the second outside the window: the feature meets it, so it comes whole.
+        ' A road of two parts, the second outside the window: the feature meets it, so it comes whole, as one polyline.
         roads.AddFeature(TpsSisMapControl.GeometryTypes.LINE, New Dictionary(Of String, Object) From {{"RoadId&", 1}, {"Name$", "High Street"}}, {0, 0, 5, 5, 10, 10}, {20, 20, 30, 30})
         roads.AddFeature(TpsSisMapControl.GeometryTypes.LINE, New Dictionary(Of String, Object) From {{"RoadId&", 2}, {"Name$", "Mill Lane"}}, {1, 7, 6, 7})
 

@@ -161,6 +161,7 @@ Public Class CadcorpBkgrnd
                                                 makeAnnotation(VD, ptBeginPolyline)
                                             End If
                                         End If
+                                        first = False
                                     Else
                                         ' Later parts are merged into the first part's polyline.
                                         ' The part's vertices are appended, then the vertex that

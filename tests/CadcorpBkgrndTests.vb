@@ -91,6 +91,25 @@ Public Class CadcorpBkgrndTests
     End Sub
 
     <Fact>
+    Public Sub JoinsThePartsOfAFeatureIntoOnePolyline()
+        Dim roads = map.AddOverlay("Roads")
+        roads.AddFeature(LINE, Nothing, {0, 0, 5, 5, 10, 10}, {20, 20, 30, 30})
+        map.AddOverlay("Parcels").AddFeature(POLYGON, Nothing, {1, 1, 3, 1, 3, 3}, {4, 4, 5, 4, 5, 5})
+
+        Assert.Equal(2, Export("Roads", "Parcels"))
+
+        Dim road As vdPolyline = vd.ActiveDocument.Entities(0)
+        Assert.Equal({0.0, 5, 10, 20, 30, 10}, road.Vertices.Select(Function(v) CDbl(v(0))))
+        Assert.Equal(7, CType(vd.ActiveDocument.Entities(1), vdPolyline).GetNumVerticies())
+        Assert.Equal(1, CType(vd.ActiveDocument.Entities(1), vdPolyline).Flag)
+
+        ' A first part that fails the middle-point test takes the later parts with it.
+        roads.AddFeature(LINE, Nothing, {0, 0, 50, 50, 1, 1}, {2, 2, 3, 3})
+        exporter.TestPolylineMiddlePoint = True
+        Assert.Equal(1, Export("Roads"))
+    End Sub
+
+    <Fact>
     Public Sub ReportsTheStartAndTheEndOfTheExport()
         Dim messages As New List(Of String)
         AddHandler exporter.statusUpdate, Sub(message) messages.Add(message)
