@@ -69,7 +69,7 @@ Public Class CadcorpBkgrnd
         Dim pA As Object
         Dim ptEndPolyline As Object
         Dim ptBeginPolyline2 As Object
-        Dim nrOfLayers As Integer = 0
+        Dim nrOfEntities As Integer = 0
         Dim locus As TpsSisControls.TpsSisLocus
         Dim vdFig As VDProLib5.vdFigure
         Dim layer As String
@@ -156,7 +156,7 @@ Public Class CadcorpBkgrnd
                                                 ' This counts every polyline or point added,
                                                 ' including figures that makeAnnotation later
                                                 ' replaces with text. The total is the return value.
-                                                nrOfLayers += 1
+                                                nrOfEntities += 1
                                                 addXproperties(ptBeginPolyline, overlay)
                                                 makeAnnotation(VD, ptBeginPolyline)
                                             End If
@@ -192,7 +192,7 @@ Public Class CadcorpBkgrnd
                             vdFig = VD.ActiveDocument.Entities.AddPoint(ptBeginPolyline2)
                             Trace.WriteLine(vdFig.Handle & " VD Point")
                             If Not vdFig Is Nothing Then
-                                nrOfLayers += 1
+                                nrOfEntities += 1
                                 addXproperties(vdFig, overlay)
                             End If
                             makeAnnotation(VD, vdFig)
@@ -207,7 +207,7 @@ Public Class CadcorpBkgrnd
                     If Now() > newTime Then
                         newTime = Now()
                         newTime = newTime.AddSeconds(2)
-                        RaiseEvent statusUpdate("Exporting " & gsStatusMessage & " (" & nrOfLayers.ToString & ")")
+                        RaiseEvent statusUpdate("Exporting " & gsStatusMessage & " (" & nrOfEntities.ToString & ")")
                     End If
 
                 Next  'Loop
@@ -218,7 +218,7 @@ Public Class CadcorpBkgrnd
         RaiseEvent statusUpdate("Exporting " & gsStatusMessage & " (Complete)")
 
         'Return number of entities.
-        createBackgroundVdf = nrOfLayers
+        createBackgroundVdf = nrOfEntities
     End Function
 
 
