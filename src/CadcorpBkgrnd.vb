@@ -62,7 +62,7 @@ Public Class CadcorpBkgrnd
     '-------------------------------------------------------------------------------------------------------
     Public Function createBackgroundVdf(ByVal VD As AxVDProLib5.AxVDPro, ByVal window As ItpsMapControl.Extents) As Integer Implements IMapBkgrnd.createVdf
         Dim lineStrings As Object
-        Dim ptBeginPolyline As VDProLib5.vdPolyline
+        Dim polyline As VDProLib5.vdPolyline
         Dim ptArray As Object
         Dim m As Integer
         Dim pt As Object
@@ -129,7 +129,7 @@ Public Class CadcorpBkgrnd
                             poly = current.GeomPoly
                             If poly Is Nothing Then Trace.WriteLineIf(poly Is Nothing, "Poly is nothing")
                             first = True
-                            ptBeginPolyline = Nothing
+                            polyline = Nothing
                             If Not poly Is Nothing Then
                                 For Each part In poly.lineStrings
 
@@ -141,7 +141,7 @@ Public Class CadcorpBkgrnd
                                             ' Only the first part is tested, at its middle vertex:
                                             ' index size \ 2, so 5 points give index 2 and 4
                                             ' points also give index 2. If it fails,
-                                            ' ptBeginPolyline stays Nothing and every later part
+                                            ' polyline stays Nothing and every later part
                                             ' of the feature is skipped too.
                                             bWriteMe = pointIsInsideRectangle(part.pts(part.size \ 2), window)
                                         End If
@@ -149,16 +149,16 @@ Public Class CadcorpBkgrnd
                                         If bWriteMe Then
                                             Trace.WriteLine(part.ToString)
                                             lineStrings = CType(part.asObject, Object())
-                                            ptBeginPolyline = VD.ActiveDocument.Entities.AddPolyLine(lineStrings)
-                                            Trace.WriteLine(ptBeginPolyline.Handle & " VD Polyline")
+                                            polyline = VD.ActiveDocument.Entities.AddPolyLine(lineStrings)
+                                            Trace.WriteLine(polyline.Handle & " VD Polyline")
 
-                                            If Not ptBeginPolyline Is Nothing Then
+                                            If Not polyline Is Nothing Then
                                                 ' This counts every polyline or point added,
                                                 ' including figures that makeAnnotation later
                                                 ' replaces with text. The total is the return value.
                                                 nrOfEntities += 1
-                                                addXproperties(ptBeginPolyline, overlay)
-                                                makeAnnotation(VD, ptBeginPolyline)
+                                                addXproperties(polyline, overlay)
+                                                makeAnnotation(VD, polyline)
                                             End If
                                         End If
                                         first = False
@@ -167,22 +167,22 @@ Public Class CadcorpBkgrnd
                                         ' The part's vertices are appended, then the vertex that
                                         ' ended the polyline before them is appended again, so the
                                         ' path returns to that point.
-                                        If Not ptBeginPolyline Is Nothing Then
-                                            ptEndPolyline = ptBeginPolyline.GetVertexAt(ptBeginPolyline.GetNumVerticies - 1)
+                                        If Not polyline Is Nothing Then
+                                            ptEndPolyline = polyline.GetVertexAt(polyline.GetNumVerticies - 1)
                                             ptArray = CType(part.asObject, Object())
                                             For Each pa In ptArray
                                                 pt = pa
-                                                ptBeginPolyline.AppendVertex(pt)
+                                                polyline.AppendVertex(pt)
                                             Next
                                             'append objects from polyline to this one.
-                                            ptBeginPolyline.AppendVertex(ptEndPolyline)
+                                            polyline.AppendVertex(ptEndPolyline)
                                         End If
                                     End If
                                 Next
 
                                 If tpsSis.Current.Dimension = TpsSisMapControl.GeometryTypes.POLYGON Then
                                     'If this is a polygon feature, make it closed.
-                                    If Not ptBeginPolyline Is Nothing Then ptBeginPolyline.Flag = 1
+                                    If Not polyline Is Nothing Then polyline.Flag = 1
                                 End If
                             End If
 
