@@ -61,19 +61,13 @@ Public Class CadcorpBkgrnd
 
     '-------------------------------------------------------------------------------------------------------
     Public Function createBackgroundVdf(ByVal VD As AxVDProLib5.AxVDPro, ByVal window As ItpsMapControl.Extents) As Integer Implements IMapBkgrnd.createVdf
-        Dim lineStrings As Object
         Dim polyline As VDProLib5.vdPolyline
-        Dim ptArray As Object
         Dim m As Integer
-        Dim pt As Object
-        Dim pA As Object
         Dim ptEndPolyline As Object
-        Dim ptBeginPolyline2 As Object
         Dim nrOfEntities As Integer = 0
         Dim locus As TpsSisControls.TpsSisLocus
         Dim vdFig As VDProLib5.vdFigure
         Dim layer As String
-        Dim layerIsEmpty As Boolean
         Dim overlay As Trimble.TPS.Controls.TpsSisControls.TpsSisOverlay
         Dim list As TpsSisControls.TpsSisNamedList
         Dim current As TpsSisControls.TpsSisCurrentItem
@@ -107,7 +101,6 @@ Public Class CadcorpBkgrnd
                 '-------------------------------------------------
                 'Get all features on current layer of current view
                 overlay = tpsSis.FindOverlay(layer)
-                layerIsEmpty = False
 
                 list = overlay.applyLocusIntoList(locus)
                 Trace.WriteLine("SIZE " & list.size.ToString)
@@ -127,7 +120,7 @@ Public Class CadcorpBkgrnd
                             'LINEs, POLYGONs, Transformers
                             'GEOMETRY IS A POLYLINE
                             poly = current.GeomPoly
-                            If poly Is Nothing Then Trace.WriteLineIf(poly Is Nothing, "Poly is nothing")
+                            If poly Is Nothing Then Trace.WriteLine("Poly is nothing")
                             first = True
                             polyline = Nothing
                             If Not poly Is Nothing Then
@@ -148,8 +141,7 @@ Public Class CadcorpBkgrnd
 
                                         If bWriteMe Then
                                             Trace.WriteLine(part.ToString)
-                                            lineStrings = CType(part.asObject, Object())
-                                            polyline = VD.ActiveDocument.Entities.AddPolyLine(lineStrings)
+                                            polyline = VD.ActiveDocument.Entities.AddPolyLine(part.asObject)
                                             Trace.WriteLine(polyline.Handle & " VD Polyline")
 
                                             If Not polyline Is Nothing Then
@@ -169,10 +161,8 @@ Public Class CadcorpBkgrnd
                                         ' path returns to that point.
                                         If Not polyline Is Nothing Then
                                             ptEndPolyline = polyline.GetVertexAt(polyline.GetNumVerticies - 1)
-                                            ptArray = CType(part.asObject, Object())
-                                            For Each pa In ptArray
-                                                pt = pa
-                                                polyline.AppendVertex(pt)
+                                            For Each vertex In part.asObject
+                                                polyline.AppendVertex(vertex)
                                             Next
                                             'append objects from polyline to this one.
                                             polyline.AppendVertex(ptEndPolyline)
@@ -188,8 +178,7 @@ Public Class CadcorpBkgrnd
 
                         Case TpsSisMapControl.GeometryTypes.POINT
                             '-------------------------------
-                            ptBeginPolyline2 = CType(current.GeomPt(0, 0).asObject, Object())
-                            vdFig = VD.ActiveDocument.Entities.AddPoint(ptBeginPolyline2)
+                            vdFig = VD.ActiveDocument.Entities.AddPoint(current.GeomPt(0, 0).asObject)
                             Trace.WriteLine(vdFig.Handle & " VD Point")
                             If Not vdFig Is Nothing Then
                                 nrOfEntities += 1
